@@ -74,17 +74,18 @@ namespace Library.PhotoFrameSynchronization
             {
                 for (int i = 0; i < PhotoFrameNeedDirectory.Count; i++)
                 {
-                    if (!PhotoFrameNeedDirectory[0].Exists)
+                    if (!PhotoFrameNeedDirectory[i].Exists)
                     {
-                        PhotoFrameNeedDirectory[0].Create();
+                        PhotoFrameNeedDirectory[i].Create();
+                        PhotoFrameNeedDirectory[i].Refresh();
                     }
                     // Assigning Hidden replaces every other attribute on the folder.
-                    PhotoFrameNeedDirectory[0].Attributes = FileAttributes.Hidden;
+                    PhotoFrameNeedDirectory[i].Attributes = FileAttributes.Hidden;
                     foreach (FileInfo item in PhotoFrameNeedFile[i])
                     {
                         SychronizeForm.UpdateSynchronizeProgress(item.Name);
                         // Overwrite is true, so a file of the same name on the frame is replaced.
-                        item.CopyTo(PhotoFrameNeedDirectory[0].FullName + "\\" + item.Name, true);
+                        item.CopyTo(PhotoFrameNeedDirectory[i].FullName + "\\" + item.Name, true);
                     }
                 }
             }
