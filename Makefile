@@ -13,6 +13,7 @@ build: stubs
 stubs:
 	mkdir -p stubs/bin
 	gcc -shared -fPIC -Wall -o stubs/bin/libkernel32.so stubs/kernel32.c
+	gcc -shared -fPIC -Wall -o stubs/bin/libsetupapi.so stubs/setupapi.c
 
 test: build
 	HOME=$$(mktemp -d) $(MONO) $(XUNIT) $(LIBRARY)/Library.Tests.dll -parallel none
