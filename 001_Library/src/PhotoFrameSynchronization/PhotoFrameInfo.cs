@@ -52,8 +52,12 @@ namespace Library.PhotoFrameSynchronization
                 List<FileInfo> need = new List<FileInfo>();
                 foreach (FileInfo item in folder.Exists ? folder.GetFiles() : new FileInfo[0])
                 {
+                    if (!CheckFileExtension(item.Extension))
+                    {
+                        continue;
+                    }
                     FileInfo other = new FileInfo(Path.Combine(pair.FullName, item.Name));
-                    if (CheckFileExtension(item.Extension) && !(other.Exists && (!copying || other.Length == item.Length)))
+                    if (!(other.Exists && (!copying || other.Length == item.Length)))
                     {
                         need.Add(item);
                     }
