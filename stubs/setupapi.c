@@ -112,10 +112,12 @@ static int ValidSet(intptr_t DeviceInfoSet)
     return DeviceInfoSet > 0 && DeviceInfoSet <= MAX_SETS && Sets[DeviceInfoSet - 1].Devices;
 }
 
-/* Fills DeviceInfoData for the device at MemberIndex; fails past the last device of the set. */
+/* Fills DeviceInfoData for the device at MemberIndex; fails past the last device of the set, and
+ * when DeviceInfoData's cbSize is not this process's size of the structure. */
 int SetupDiEnumDeviceInfo(intptr_t DeviceInfoSet, DWORD MemberIndex, SP_DEVINFO_DATA *DeviceInfoData)
 {
-    if (!ValidSet(DeviceInfoSet) || MemberIndex >= Sets[DeviceInfoSet - 1].Count)
+    if (!ValidSet(DeviceInfoSet) || MemberIndex >= Sets[DeviceInfoSet - 1].Count
+        || DeviceInfoData->cbSize != sizeof(SP_DEVINFO_DATA))
         return 0;
     DeviceInfoData->ClassGuid = Sets[DeviceInfoSet - 1].Devices[MemberIndex].ClassGuid;
     DeviceInfoData->DevInst = MemberIndex;

@@ -103,13 +103,13 @@ internal class DeviceInfo
             IntPtr.Zero, //父窗口句柄，不使用。
             DIGCF_PRESENT //过滤方式，只返回当前存在的设备。
         );
-        if (hDevInfo.ToInt32() == -1)
+        if (hDevInfo.ToInt64() == -1)
         {
             DeviceName = new StringBuilder("");
             return -3;
         }
          //处理每一个设备
-        da.cbSize=28; //结构体 SP_DEVINFO_DATA 的大小 
+        da.cbSize=IntPtr.Size == 8 ? 32 : 28; //结构体 SP_DEVINFO_DATA 的大小 
         da.DevInst = 0;//用于打开该class设备的DEVINST句柄。
         da.ClassGuid = Guid.Empty;//设备所属的类的 GUID。SetupDiEnumDeviceInfo会自动设置该成员。
         da.Reserved =0;//保留。必须为0；
@@ -157,13 +157,13 @@ internal class DeviceInfo
             StringBuilder DeviceName = new StringBuilder("");
 
             hDevInfo = SetupDiGetClassDevsA(ref pGuids, 0, IntPtr.Zero, 0x00000002);
-            if (hDevInfo.ToInt32() == -1)
+            if (hDevInfo.ToInt64() == -1)
             {
                 DeviceName = new StringBuilder("");
                 return false;
             }
             
-            da.cbSize = 28; //结构体 SP_DEVINFO_DATA 的大小 
+            da.cbSize = IntPtr.Size == 8 ? 32 : 28; //结构体 SP_DEVINFO_DATA 的大小 
             da.DevInst = 0;//用于打开该class设备的DEVINST句柄。
             da.ClassGuid = Guid.Empty;//设备所属的类的 GUID。SetupDiEnumDeviceInfo会自动设置该成员。
             da.Reserved = 0;//保留。必须为0；
@@ -215,13 +215,13 @@ internal class DeviceInfo
             StringBuilder DeviceName = new StringBuilder("");
 
             hDevInfo = SetupDiGetClassDevsA(ref pGuids, 0, IntPtr.Zero, 0x00000002);
-            if (hDevInfo.ToInt32() == -1)
+            if (hDevInfo.ToInt64() == -1)
             {
                 DeviceName = new StringBuilder("");
                 return false;
             }
             
-            da.cbSize = 28; //结构体 SP_DEVINFO_DATA 的大小 
+            da.cbSize = IntPtr.Size == 8 ? 32 : 28; //结构体 SP_DEVINFO_DATA 的大小 
             da.DevInst = 0;//用于打开该class设备的DEVINST句柄。
             da.ClassGuid = Guid.Empty;//设备所属的类的 GUID。SetupDiEnumDeviceInfo会自动设置该成员。
             da.Reserved = 0;//保留。必须为0；
