@@ -103,9 +103,9 @@ Imports System.Runtime.InteropServices
 
     Private Declare Function GetVersion Lib "kernel32" () As Long
     ''' <summary>
-    ''' Returns major.minor as text with two decimals. The low word of GetVersion holds the major
-    ''' version in its low byte and the minor in its high byte, so 0x0105 (261) gives 5 + 1/100 =
-    ''' "5.01" and 0x0006 gives "6.00".
+    ''' Returns major.minor as text with two decimals after a dot, whatever the regional settings.
+    ''' The low word of GetVersion holds the major version in its low byte and the minor in its high
+    ''' byte, so 0x0105 (261) gives 5 + 1/100 = "5.01" and 0x0006 gives "6.00".
     ''' </summary>
     Public Function GetWinVersion() As String
 
@@ -123,7 +123,7 @@ Imports System.Runtime.InteropServices
         '獲得主版本號與次版本號
         lngRet = lngVersion And 65535 '與運算，65535是雙位元組所能表示的最大數
         '賦值
-        GetWinVersion = Format((lngRet Mod 256) + (lngRet \ 256) / 100, "Fixed")
+        GetWinVersion = ((lngRet Mod 256) + (lngRet \ 256) / 100).ToString("F2", System.Globalization.CultureInfo.InvariantCulture)
         '傳回函式值
 
     End Function

@@ -49,10 +49,17 @@ Public Class InstallerTests
     End Function
 
     <Theory>
-    <InlineData("5.1", "5.01")>
-    <InlineData("6.0", "6.00")>
-    Public Sub GetWinVersionGivesMajorAndMinor(version As String, expected As String)
-        Assert.Equal(expected, Installer(version).GetWinVersion())
+    <InlineData("5.1", "", "5.01")>
+    <InlineData("6.0", "", "6.00")>
+    <InlineData("5.1", "de-DE", "5.01")>
+    Public Sub GetWinVersionGivesMajorAndMinor(version As String, culture As String, expected As String)
+        Dim saved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(culture)
+        Try
+            Assert.Equal(expected, Installer(version).GetWinVersion())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = saved
+        End Try
     End Sub
 
     <Theory>
