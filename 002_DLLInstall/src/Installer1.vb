@@ -81,6 +81,7 @@ Imports System.Runtime.InteropServices
         ' Only the first matching process is killed; with none running nothing is killed.
         If myProcessArray.Length Then
             myProcessArray(0).Kill()
+            myProcessArray(0).WaitForExit()
         End If
 
         Dim OsVersion As String
