@@ -156,7 +156,7 @@ internal class DeviceInfo
 
             StringBuilder DeviceName = new StringBuilder("");
 
-            hDevInfo = SetupDiGetClassDevsA(ref pGuids, 0, IntPtr.Zero, 0x00000002);
+            hDevInfo = SetupDiGetClassDevsA(ref pGuids, 0, IntPtr.Zero, DIGCF_PRESENT);
             if (hDevInfo.ToInt64() == -1)
             {
                 DeviceName = new StringBuilder("");
@@ -214,7 +214,7 @@ internal class DeviceInfo
 
             StringBuilder DeviceName = new StringBuilder("");
 
-            hDevInfo = SetupDiGetClassDevsA(ref pGuids, 0, IntPtr.Zero, 0x00000002);
+            hDevInfo = SetupDiGetClassDevsA(ref pGuids, 0, IntPtr.Zero, DIGCF_PRESENT);
             if (hDevInfo.ToInt64() == -1)
             {
                 DeviceName = new StringBuilder("");
