@@ -144,7 +144,7 @@ internal class DeviceInfo
 
     public static bool CheckStorageExist()
     {
-        uint t1 = 0;
+        uint DeviceIndex = 0;
 
         // The device set is reopened and released on every pass. The loop ends only when the index
         // runs past the last present device, giving false, or when a name matches, giving true.
@@ -168,7 +168,7 @@ internal class DeviceInfo
             da.ClassGuid = Guid.Empty;//设备所属的类的 GUID。SetupDiEnumDeviceInfo会自动设置该成员。
             da.Reserved = 0;//保留。必须为0；
 
-            bool bResult = SetupDiEnumDeviceInfo(hDevInfo, t1, da);
+            bool bResult = SetupDiEnumDeviceInfo(hDevInfo, DeviceIndex, da);
             
             if (bResult == false)
             {
@@ -186,7 +186,7 @@ internal class DeviceInfo
                     // A device with no readable name is skipped rather than ending the search.
                     SetupDiDestroyDeviceInfoList(hDevInfo);
                     DeviceName = new StringBuilder("");
-                    t1 = t1 + 1;
+                    DeviceIndex = DeviceIndex + 1;
                     continue;
                 }
             }
@@ -198,13 +198,13 @@ internal class DeviceInfo
                 return true;
             }
 
-            t1 = t1 + 1;
+            DeviceIndex = DeviceIndex + 1;
         }
     }
 
     public static bool CheckSubDisplayExist()
     {
-        uint t1 = 0;
+        uint DeviceIndex = 0;
 
         while (true)
         {
@@ -226,7 +226,7 @@ internal class DeviceInfo
             da.ClassGuid = Guid.Empty;//设备所属的类的 GUID。SetupDiEnumDeviceInfo会自动设置该成员。
             da.Reserved = 0;//保留。必须为0；
 
-            bool bResult = SetupDiEnumDeviceInfo(hDevInfo, t1, da);
+            bool bResult = SetupDiEnumDeviceInfo(hDevInfo, DeviceIndex, da);
             
             if (bResult == false)
             {
@@ -243,7 +243,7 @@ internal class DeviceInfo
                 {
                     SetupDiDestroyDeviceInfoList(hDevInfo);
                     DeviceName = new StringBuilder("");
-                    t1 = t1 + 1;
+                    DeviceIndex = DeviceIndex + 1;
                     continue;
                 }
             }
@@ -255,7 +255,7 @@ internal class DeviceInfo
                 return true;
             }
 
-            t1 = t1 + 1;
+            DeviceIndex = DeviceIndex + 1;
         }
     }
 
