@@ -267,12 +267,12 @@ internal class DeviceInfo
     {
         UInt32 nSerial = 0;
         UInt32 MaximumComponentLength = 0;
-        System.Text.StringBuilder sb1 = new System.Text.StringBuilder(256);
+        System.Text.StringBuilder VolumeNameBuffer = new System.Text.StringBuilder(256);
         UInt32 FileSystemFlags = 0;
-        System.Text.StringBuilder sb2 = new System.Text.StringBuilder(256);
+        System.Text.StringBuilder FileSystemNameBuffer = new System.Text.StringBuilder(256);
         // If the call fails, nSerial stays 0 and "0" is returned. The volume name and file system
         // name are read into buffers but not used.
-        GetVolumeInformation(strDriveLetter, sb1, (uint)sb1.Capacity, ref nSerial, ref MaximumComponentLength, ref FileSystemFlags, sb2, (uint)sb2.Capacity);
+        GetVolumeInformation(strDriveLetter, VolumeNameBuffer, (uint)VolumeNameBuffer.Capacity, ref nSerial, ref MaximumComponentLength, ref FileSystemFlags, FileSystemNameBuffer, (uint)FileSystemNameBuffer.Capacity);
 
         // Formats the unsigned 32-bit serial in decimal, for example 0x1234ABCD becomes
         // "305441741".
