@@ -72,8 +72,7 @@ internal class DeviceInfo
     public static Int32 EnumerateDevices(UInt32 DeviceIndex, string ClassName, StringBuilder DeviceName)
     {
         UInt32 ReqSize = 0;
-        Guid pGuids = Guid.Empty;
-        Guid[] Guids= new Guid[] { pGuids };
+        Guid[] Guids= new Guid[] { Guid.Empty };
         IntPtr hDevInfo;
         SP_DEVINFO_DATA da = new SP_DEVINFO_DATA();
         bool bResult;
