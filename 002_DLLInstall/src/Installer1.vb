@@ -49,7 +49,7 @@ Imports System.Runtime.InteropServices
         If OsVersion = "6.00" Then
             ''Skip
         ElseIf OsVersion = "5.01" Then
-            OsPatch = System.Environment.OSVersion.ServicePack.ToString
+            OsPatch = System.Environment.OSVersion.ServicePack
 
             ' Exact string match, so any other service pack text, empty included, leads to the
             ' prompt instead of a direct install.
