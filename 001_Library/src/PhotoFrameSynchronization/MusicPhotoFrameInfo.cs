@@ -103,11 +103,11 @@ namespace Library.PhotoFrameSynchronization
         /// Estimates on-disk bytes in 64 KiB units; true sums ComputerNeedFile (files to be
         /// removed), false sums PhotoFrameNeedFile (files to be copied).
         /// </summary>
-        protected long SumAllFileSize(bool serial)
+        protected long SumAllFileSize(bool removing)
         {
             long size = 0;
             long needyushu;
-            if (serial)
+            if (removing)
             {
                 if (Library.Device.DeviceInfo.GetVolumeSerial(PhotoFrameDrive.Name).Equals("19088743"))
                 {
